@@ -83,11 +83,10 @@ Public Module IMC
     End Function
 
     Public Function CheckFIFONotHalfFull(ByVal handle As Integer, ByVal useQ As Boolean) As IMC_STATUS
-        If Not Opened.ContainsKey(handle) Then
+        Dim device As Controller = Working(handle)
+        If device Is Nothing Then
             Return IMC_STATUS.IMC_ERROR
         End If
-        Dim device As Controller = Opened(handle)
-        device.WorkOff()
         If device.Queue.Count > QueueSize \ 2 Then
             Return IMC_STATUS.IMC_FIFO_FULL
         End If
@@ -123,13 +122,22 @@ Public Module IMC
         Return Send(handle, True, "axis " & axis & " wait until param " & address & " = 0", Sub(device) Return)
     End Function
 
+    ' The open controller behind the handle, with its queue worked off up to now; Nothing if the
+    ' handle is not open.
+    Private Function Working(ByVal handle As Integer) As Controller
+        Dim device As Controller = Nothing
+        If Opened.TryGetValue(handle, device) Then
+            device.WorkOff()
+        End If
+        Return device
+    End Function
+
     ' Takes a command at once, or queues it; a full queue takes nothing.
     Private Function Send(ByVal handle As Integer, ByVal useQ As Boolean, ByVal line As String, ByVal command As Action(Of Controller)) As IMC_STATUS
-        If Not Opened.ContainsKey(handle) Then
+        Dim device As Controller = Working(handle)
+        If device Is Nothing Then
             Return IMC_STATUS.IMC_ERROR
         End If
-        Dim device As Controller = Opened(handle)
-        device.WorkOff()
         If Not useQ Then
             command(device)
         ElseIf device.Queue.Count >= QueueSize Then

@@ -320,7 +320,7 @@ Finish:
     End Function
 
     ''' <summary>
-    ''' Returns False only when no device is open. The status of each write is overwritten.
+    ''' Returns False when no device is open or a parameter write fails.
     ''' </summary>
     Private Function USBConfig(ByVal axis As Int64, ByVal useQ As Boolean) As Boolean
 
@@ -334,12 +334,12 @@ Finish:
             Application.DoEvents()
         Loop While ((Status = IMC_STATUS.IMC_FIFO_FULL) And (m_threaddone = False))
 
-        Status = SetParam16(m_handle, 157, -1, axis, useQ)    '最大加速度
-        Status = SetParam32(m_handle, 160, 5000, axis, useQ)  '最大速度
-        Status = SetParam32(m_handle, 158, 5000000, axis, useQ) '最大加加速度
-        Status = SetParam32(m_handle, 16, 500000, axis, useQ) '设定加速度
-        Status = SetParam32(m_handle, 18, 1000, axis, useQ)   '设定速度
-        Status = SetParam32(m_handle, 20, 1000, axis, useQ)   '设定加加速度
+        If Not SetParam16(m_handle, 157, -1, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    '最大加速度
+        If Not SetParam32(m_handle, 160, 5000, axis, useQ) = IMC_STATUS.IMC_OK Then Return False  '最大速度
+        If Not SetParam32(m_handle, 158, 5000000, axis, useQ) = IMC_STATUS.IMC_OK Then Return False '最大加加速度
+        If Not SetParam32(m_handle, 16, 500000, axis, useQ) = IMC_STATUS.IMC_OK Then Return False '设定加速度
+        If Not SetParam32(m_handle, 18, 1000, axis, useQ) = IMC_STATUS.IMC_OK Then Return False   '设定速度
+        If Not SetParam32(m_handle, 20, 1000, axis, useQ) = IMC_STATUS.IMC_OK Then Return False   '设定加加速度
 
         ' Waits for FIFO room again before the second batch of parameter writes.
         Do
@@ -347,15 +347,15 @@ Finish:
             Application.DoEvents()
         Loop While ((Status = IMC_STATUS.IMC_FIFO_FULL) And (m_threaddone = False))
 
-        Status = SetParam16(m_handle, 550, -1, axis, useQ)    'Interface Mode(550)
-        Status = SetParam16(m_handle, 680, 8207, axis, useQ)  'Counter Ctrl(680)
-        Status = SetParam16(m_handle, 151, 20, axis, useQ)    'Profile Mode(151)
-        Status = SetParam32(m_handle, 147, 83646, axis, useQ) 'Encoder Range(147)  测试范围防止漂移
-        Status = SetParam32(m_handle, 149, 83646, axis, useQ)
-        Status = SetParam16(m_handle, 138, 0, axis, useQ)    '执行指令时轨迹同步发生器Track Generator(138)
-        Status = SetParam16(m_handle, 136, -1, axis, useQ)    '(跟踪同步)使能多轴同步
-        Status = SetParam16(m_handle, 560, -1, axis, useQ)    '设置GlobalIO(560)
-        Status = SetParam16(m_handle, 128, &HFFFFS, axis, useQ)    'Axis settings(128)
+        If Not SetParam16(m_handle, 550, -1, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    'Interface Mode(550)
+        If Not SetParam16(m_handle, 680, 8207, axis, useQ) = IMC_STATUS.IMC_OK Then Return False  'Counter Ctrl(680)
+        If Not SetParam16(m_handle, 151, 20, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    'Profile Mode(151)
+        If Not SetParam32(m_handle, 147, 83646, axis, useQ) = IMC_STATUS.IMC_OK Then Return False 'Encoder Range(147)  测试范围防止漂移
+        If Not SetParam32(m_handle, 149, 83646, axis, useQ) = IMC_STATUS.IMC_OK Then Return False
+        If Not SetParam16(m_handle, 138, 0, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    '执行指令时轨迹同步发生器Track Generator(138)
+        If Not SetParam16(m_handle, 136, -1, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    '(跟踪同步)使能多轴同步
+        If Not SetParam16(m_handle, 560, -1, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    '设置GlobalIO(560)
+        If Not SetParam16(m_handle, 128, &HFFFFS, axis, useQ) = IMC_STATUS.IMC_OK Then Return False    'Axis settings(128)
 
         ' Floating division: 100000000 / 16384 = 6103.515625.
         IMC_SetDistScale(100000000 / 16384, axis)

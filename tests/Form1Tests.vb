@@ -158,7 +158,15 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub TestCycleNeedsAnOpenController()
+    Public Sub TestCycleNeedsAWorkingController()
+        ' The controller is unplugged while open: the axis settings fail and the cycle doesn't start.
+        CloseUSBDriver(CInt(Lines().Single().Split(" "c).Last()))
+        Assert.Null(Answer(
+            Sub()
+                Form.Button3.PerformClick()
+                WaitFor(Function() Not Form.Timer1.Enabled)
+            End Sub))
+        Assert.Equal("开始", Form.Button3.Text)
         Form.Button1.PerformClick()
         Assert.Equal("设备没有打开", Answer(Sub() Form.Button3.PerformClick()))
     End Sub

@@ -204,14 +204,14 @@ Public Class Form1
         Button1.Enabled = False
         Button2.Enabled = False
 
+        m_threaddoing = True
         For axis = 0 To 3
-            If Not USBConfig(axis, False) Then
+            If Not USBConfig(axis, False) Or m_threaddone Then
                 GoTo Finish
             End If
         Next
 
         IMC_SetTimescale(10000)
-        m_threaddoing = True
         ' Each step is checked for a stop request, so a click on Button3 takes effect between
         ' commands, not only at the end of a cycle.
         Do
@@ -228,8 +228,8 @@ Public Class Form1
             If Not SetGIO(0) Or m_threaddone Then Exit Do
         Loop While Not m_threaddone
 
-' Also reached when axis setup fails. m_threaddoing is cleared so the next click starts a new
-' cycle.
+' Also reached when axis setup fails or is stopped. m_threaddoing is cleared so the next click
+' starts a new cycle.
 Finish:
         Button3.Text = "开始"
         Button1.Enabled = True

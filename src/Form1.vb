@@ -189,6 +189,10 @@ Public Class Form1
         End If
     End Sub
 
+    Private Sub Form1_FormClosing(ByVal sender As System.Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+        m_threaddone = True '停止线程
+    End Sub
+
     ''' <summary>
     ''' The test cycle runs here on the UI thread. The helpers call Application.DoEvents while
     ''' waiting, so Button3_Click can still run and set m_threaddone mid-loop.

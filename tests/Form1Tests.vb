@@ -69,6 +69,33 @@ Public Class Form1Tests
         Return message
     End Function
 
+    ' Presses Start, calls halt once ready holds and waits for the cycle to end; returns the text of the
+    ' message box that it shows, if any. The cycle runs inside Timer1_Tick, so halt is called from a
+    ' timer of its own. A cycle still running 5 s after that is ended by unplugging the controller,
+    ' which shows a message.
+    Private Function RunCycle(ByVal ready As Func(Of Boolean), ByVal halt As Action) As String
+        Dim handle As Integer = CInt(Lines().Single().Split(" "c).Last())
+        Dim halted As Stopwatch = Nothing
+        Dim halter As New Timer With {.Interval = 20}
+        AddHandler halter.Tick,
+            Sub()
+                If halted Is Nothing AndAlso ready() Then
+                    halted = Stopwatch.StartNew()
+                    halt()
+                ElseIf halted IsNot Nothing AndAlso halted.Elapsed.TotalSeconds > 5 Then
+                    CloseUSBDriver(handle)
+                End If
+            End Sub
+        halter.Start()
+        Dim message As String = Answer(
+            Sub()
+                Form.Button3.PerformClick()
+                WaitFor(Function() halted IsNot Nothing AndAlso Form.Button3.Text = "开始")
+            End Sub)
+        halter.Dispose()
+        Return message
+    End Function
+
     <Fact>
     Public Sub StartListsBothControllersAndOpensTheFirst()
         Assert.Equal({"ctrl-A[0]", "ctrl-B[1]"}, Items())
@@ -122,28 +149,13 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub TestCycleRunsInOrderUntilStopped()
-        Dim handle As Integer = CInt(Lines().Single().Split(" "c).Last())
         Dim running As String = Nothing
-        Dim clock As Stopwatch = Stopwatch.StartNew()
-        Dim stopper As New Timer With {.Interval = 20}
-        ' The cycle runs inside Timer1_Tick, so Stop is pressed from a timer of its own.
-        AddHandler stopper.Tick,
+        Dim message As String = RunCycle(
+            Function() Lines().Count(Function(l) Cycle.Contains(l)) >= 2 * Cycle.Length,
             Sub()
-                If clock.Elapsed.TotalSeconds > 8 Then
-                    ' The cycle has not ended: unplugging the controller ends it with a message.
-                    CloseUSBDriver(handle)
-                ElseIf running Is Nothing AndAlso Lines().Count(Function(l) Cycle.Contains(l)) >= 2 * Cycle.Length Then
-                    running = Form.Button3.Text & Form.Button1.Enabled & Form.Button2.Enabled
-                    Form.Button3.PerformClick()
-                End If
-            End Sub
-        stopper.Start()
-        Dim message As String = Answer(
-            Sub()
+                running = Form.Button3.Text & Form.Button1.Enabled & Form.Button2.Enabled
                 Form.Button3.PerformClick()
-                WaitFor(Function() running IsNot Nothing AndAlso Form.Button3.Text = "开始")
             End Sub)
-        stopper.Dispose()
 
         Assert.Null(message)
         Assert.Equal("停止FalseFalse", running)
@@ -155,6 +167,11 @@ Public Class Form1Tests
         Dim commands As String() = Lines().Skip(1 + settings.Length).ToArray()
         Assert.Equal(Cycle.Concat(Cycle), commands.Take(2 * Cycle.Length))
         Assert.True(Form.Button1.Enabled AndAlso Form.Button2.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheWindowStopsTheTestCycle()
+        Assert.Null(RunCycle(Function() Lines().Any(Function(l) l.Contains(" move ")), Sub() Form.Close()))
     End Sub
 
     <Fact>

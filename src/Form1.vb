@@ -79,7 +79,6 @@ Public Class Form1
         Dim UsbIndex As String
         Dim Status As IMC_STATUS
         Dim USBName() As Byte
-        Dim str As String
 
         index = ComboBox1.SelectedIndex
         If index = -1 Then
